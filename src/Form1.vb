@@ -158,9 +158,9 @@ Class Form1
 
 
     Dim IsServiceStarted As Boolean
-    Private Declare Function PriceCheckerServiceStarted Lib "spr_lan_vb.dll" (ByRef ErrorNo As Integer, ByRef ErrorDescription As String, ByVal BarcodeService As PriceCheckerHandler.XBarcodeEvent, ByVal StatusService As PriceCheckerHandler.XStatusEvent, ByVal ErrorService As PriceCheckerHandler.XErrorEvent) As Boolean
+    Private Declare Function PriceCheckerServiceStarted Lib "spr_lan_vb.dll" (ByRef ErrorNo As Integer, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByRef ErrorDescription As String, ByVal BarcodeService As PriceCheckerHandler.XBarcodeEvent, ByVal StatusService As PriceCheckerHandler.XStatusEvent, ByVal ErrorService As PriceCheckerHandler.XErrorEvent) As Boolean
     Private Declare Sub PriceCheckerServiceStop Lib "spr_lan_vb.dll" ()
-    Private Declare Sub StatusRead Lib "spr_lan_vb.dll" (ByRef AdresIP As String)
+    Private Declare Sub StatusRead Lib "spr_lan_vb.dll" (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByRef AdresIP As String)
 
     Private Declare Function ZwrocString Lib "spr_lan_vb.dll" (ByRef AuthorName As DLLString) As Integer
 
