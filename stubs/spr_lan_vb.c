@@ -3,9 +3,6 @@
    service listens on 127.0.0.1 at the port in SPR_LAN_PORT, and each price checker is a device
    at its own loopback address on that port. Callbacks run on the window's thread, as the Windows
    library's do through the caller's message loop. Built into libspr_lan_vb.so beside Project1.exe. */
-#include <mono/jit/jit.h>
-#include <mono/metadata/appdomain.h>
-#include <mono/metadata/assembly.h>
 #include <mono/metadata/debug-helpers.h>
 #include <mono/metadata/threads.h>
 #include <arpa/inet.h>
