@@ -40,7 +40,7 @@ Public Class Tests
     End Function
 
     ' Closes the device's input and handles the window's messages until the device has ended.
-    Private Shared Function Shown(form As Form1, device As Process, Optional input As String = "") As String
+    Private Shared Function Shown(device As Process, Optional input As String = "") As String
         device.StandardInput.Write(input)
         device.StandardInput.Close()
         Do Until device.HasExited
@@ -87,7 +87,7 @@ Public Class Tests
             WaitFor(form, "Price checker service started")
             form.Command2.PerformClick()
             Assert.EndsWith("Price checker service stopped" & vbCrLf, form.rtState.Text)
-            Assert.Equal("[no answer]" & vbLf, Shown(form, Device(""), "12'34" & vbLf))
+            Assert.Equal("[no answer]" & vbLf, Shown(Device(""), "12'34" & vbLf))
         Finally
             form.Close()
         End Try
@@ -109,8 +109,8 @@ Public Class Tests
             form.Command3.PerformClick()
             WaitFor(form, "Firmware version: 2.0" & vbCrLf & "Price Checker with printer" & vbCrLf & "Interface: WiFi")
         Finally
-            Shown(form, lan)
-            Shown(form, wifi)
+            Shown(lan)
+            Shown(wifi)
             form.Close()
         End Try
     End Sub
@@ -132,7 +132,7 @@ Public Class Tests
         Dim form = Window()
         Try
             WaitFor(form, "Price checker service started")
-            Assert.Equal("Milk 2% 1L         " & vbLf & "3.49" & vbLf & "[beep 0, 5 s]" & vbLf, Shown(form, Device("--ip 127.0.0.2"), "5901234123457" & vbLf))
+            Assert.Equal("Milk 2% 1L         " & vbLf & "3.49" & vbLf & "[beep 0, 5 s]" & vbLf, Shown(Device("--ip 127.0.0.2"), "5901234123457" & vbLf))
             Assert.Contains("Price Checker sent to application 5901234123457 barcode" & vbCrLf & "Application sent to Price Checker:  3.49", form.rtState.Text)
         Finally
             form.Close()
