@@ -68,10 +68,17 @@ Module Module1
             ' Quotes are doubled as for an SQL string literal before the barcode is URL-escaped
             ' into the query.
             TextFromSQL = TextFromSQL.Replace("#COD", Uri.EscapeDataString(NewBarcode.Replace("'", "''")))
-            ' Splitting on CR alone leaves the LF of a CRLF at the start of the next line, which
-            ' is why SQLData(1) is trimmed before use.
-            SQLData = TextFromSQL.Split(vbCr)
-            tmp = (New System.Net.WebClient()).DownloadString(SQLData(0))
+            ' Lines may end in CRLF, LF or CR. The added LF gives a file of one line an empty
+            ' second line.
+            SQLData = (TextFromSQL & vbLf).Split(New String() {vbCrLf, vbLf, vbCr}, StringSplitOptions.None)
+            ' An unreachable price server or an HTTP error is logged, and the terminal shows the
+            ' not-found text.
+            Try
+                tmp = (New System.Net.WebClient()).DownloadString(SQLData(0))
+            Catch ex As System.Net.WebException
+                Form1.rtState.AppendText(ex.Message & vbCrLf)
+                tmp = ""
+            End Try
             PriceCheckerArray = tmp.Split(vbCr)
 
             ' A reply with fewer than three CR-separated parts counts as "not found", and the

@@ -160,6 +160,7 @@ Public Class Tests
             Assert.Equal("Organic whole wheat" & vbLf & "7.99" & vbLf & "|0|5", display(sql, "5900000000017"))
             Assert.Equal("Product not found" & vbLf & vbLf & "|0|5", display(sql, "0"))
             Assert.Equal("Product not found" & vbLf & vbLf & "|0|5", display(sql.Replace("name, price", "name"), "5900000000017"))
+            Assert.Equal("Product not found" & vbLf & vbLf & "|0|5", display(sql.Replace(":8081/", ":1/"), "5900000000017"))
         Finally
             Environment.CurrentDirectory = here
             IO.Directory.Delete(folder, True)
