@@ -19,7 +19,7 @@ Module Module1
         For i = 0 To n - 1
             OutString.T(i) = Asc(Mid(InString, i + 1, 1))
         Next i
-        OutString.T(n) = &H0S
+        OutString.T(n) = 0
 
     End Sub
     ''' <summary>
@@ -30,7 +30,7 @@ Module Module1
         Dim i As Integer
         OutString = ""
         i = 0
-        Do While i < 255 And InString.T(i) > &H0S
+        Do While i < 255 And InString.T(i) > 0
             OutString = OutString & Chr(InString.T(i))
             i = i + 1
         Loop
@@ -44,12 +44,12 @@ Module Module1
         Public Delegate Function XStatusEvent(ByRef IPAddress As DLLString, ByVal DisplayType As Integer, ByVal PrinterType As Integer, ByVal Status As Integer, ByRef Version As DLLString) As Integer
 
         Public Sub BarcodeEvent(ByRef AdresIP As DLLString, ByRef Barcode As DLLString, ByRef TextToDisplay As DLLString, ByRef BeepType As Integer, ByRef DisplayTime As Integer, ByRef TextToPrinter As DLLString)
-            Dim tmp As String
+            Dim Reply As String
             Dim NewBarcode As String
             Dim TextFromSQL As String
             Dim SQLData() As String
-            Dim PriceCheckerArray() As String
-            Dim TextToDisp() As String
+            Dim ReplyLines() As String
+            Dim NameAndPrice() As String
 
             ' Set before any early exit, so the fallback message gets the same display time and
             ' beep type.
@@ -74,46 +74,44 @@ Module Module1
             ' An unreachable price server or an HTTP error is logged, and the terminal shows the
             ' not-found text.
             Try
-                tmp = (New System.Net.WebClient()).DownloadString(SQLData(0))
+                Reply = (New System.Net.WebClient()).DownloadString(SQLData(0))
             Catch ex As System.Net.WebException
                 Form1.rtState.AppendText(ex.Message & vbCrLf)
-                tmp = ""
+                Reply = ""
             End Try
-            PriceCheckerArray = tmp.Split(vbCr)
+            ReplyLines = Reply.Split(vbCr)
 
             ' A reply with fewer than three CR-separated parts counts as "not found", and the
             ' terminal shows the fallback text.
-            If PriceCheckerArray.Length < 3 Then
+            If ReplyLines.Length < 3 Then
                 Call String2DLLString(SQLData(1).Trim & vbLf & vbLf, TextToDisplay)
                 Exit Sub
             End If
 
 
-            ' The second line of the reply holds "name|price". The price goes in NewBarcode and
-            ' becomes the second display line.
-            TextToDisp = PriceCheckerArray(1).Split("|")
-            If TextToDisp.Length < 2 Then
+            ' The second line of the reply holds "name|price". The price becomes the second
+            ' display line.
+            NameAndPrice = ReplyLines(1).Split("|")
+            If NameAndPrice.Length < 2 Then
                 Call String2DLLString(SQLData(1).Trim & vbLf & vbLf, TextToDisplay)
                 Exit Sub
             End If
-            NewBarcode = TextToDisp(1)
-            Dim AnsiStr As String = TextToDisp(0)
+            Dim Price As String = NameAndPrice(1)
 
             ' DownloadString decodes using WebClient.Encoding, which defaults to the ANSI code
             ' page. Turning the text back into those bytes and decoding them as UTF-8 recovers a
             ' UTF-8 reply.
-            Dim astr() As Byte = System.Text.Encoding.Default.GetBytes(AnsiStr)
-            Dim str As String = New String(System.Text.Encoding.GetEncoding("utf-8").GetChars(astr))
+            Dim ProductName As String = System.Text.Encoding.UTF8.GetString(System.Text.Encoding.Default.GetBytes(NameAndPrice(0)))
 
 
             ' The name is padded and then cut to exactly 19 characters, so Substring cannot fail.
             ' For example, "Milk" (4) becomes 30 characters, then "Milk" plus 15 spaces.
-            str = str + "                          "
-            str = str.Substring(0, 19)
+            ProductName = ProductName + "                          "
+            ProductName = ProductName.Substring(0, 19)
 
 
-            Call String2DLLString(str & vbLf & NewBarcode & vbLf, TextToDisplay)
-            Form1.rtState.AppendText("Application sent to Price Checker:  " & NewBarcode & vbCrLf)
+            Call String2DLLString(ProductName & vbLf & Price & vbLf, TextToDisplay)
+            Form1.rtState.AppendText("Application sent to Price Checker:  " & Price & vbCrLf)
             Form1.rtState.AppendText("----------" & vbCrLf)
 
             Call String2DLLString("", TextToPrinter)
@@ -136,7 +134,7 @@ Module Module1
             Form1.rtState.AppendText("Firmware version: " & tmp & vbCrLf)
             If PrinterType = 1 Then Form1.rtState.AppendText("Price Checker with printer" & vbCrLf)
             ' Bit 0 of Status selects WiFi (set) or LAN (clear).
-            If Status And &H1S Then Form1.rtState.AppendText("Interface: WiFi" & vbCrLf) Else Form1.rtState.AppendText("Interface: LAN" & vbCrLf)
+            If Status And 1 Then Form1.rtState.AppendText("Interface: WiFi" & vbCrLf) Else Form1.rtState.AppendText("Interface: LAN" & vbCrLf)
             Form1.rtState.AppendText("----------" & vbCrLf)
 
         End Function
